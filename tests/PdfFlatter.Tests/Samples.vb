@@ -1,0 +1,207 @@
+Imports System.Reflection
+Imports System.Text
+Imports PdfSharp.Drawing
+Imports PdfSharp.Pdf
+Imports PdfSharp.Pdf.IO
+
+' The window tests share the message boxes and the opener, so no two tests run at once.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>What the tests make, run and read.</summary>
+Friend Module Samples
+
+    Function NewFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "pdfflatter-tests", Guid.NewGuid().ToString())
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' Writes a one-page PDF with a filled text field for each name ("A.B" is field B under A)
+    ''' and a FreeText note, each with an appearance that shows "Wert name" or "Notiz".
+    ''' </summary>
+    Function FormPdf(fileName As String, ParamArray fieldNames As String()) As String
+        Dim document As New PdfDocument()
+        Dim page = document.AddPage()
+        Dim annotations As New PdfArray(document)
+        page.Elements("/Annots") = annotations
+        Dim fields As New PdfArray(document)
+        Dim parents As New Dictionary(Of String, PdfDictionary)
+        Dim y = 750
+        For Each name In fieldNames
+            Dim widget = Showing(document, annotations, "Wert " & name, y)
+            widget.Elements("/Subtype") = New PdfName("/Widget")
+            widget.Elements("/FT") = New PdfName("/Tx")
+            widget.Elements("/V") = New PdfString("Wert " & name)
+            Dim parts = name.Split("."c)
+            widget.Elements("/T") = New PdfString(parts.Last())
+            If parts.Length = 1 Then
+                fields.Elements.Add(widget.Reference)
+            Else
+                If Not parents.ContainsKey(parts(0)) Then
+                    Dim parent As New PdfDictionary(document)
+                    document.Internals.AddObject(parent)
+                    parent.Elements("/T") = New PdfString(parts(0))
+                    parent.Elements("/Kids") = New PdfArray(document)
+                    parents(parts(0)) = parent
+                    fields.Elements.Add(parent.Reference)
+                End If
+                parents(parts(0)).Elements.GetArray("/Kids").Elements.Add(widget.Reference)
+                widget.Elements("/Parent") = parents(parts(0)).Reference
+            End If
+            y -= 30
+        Next
+        Dim note = Showing(document, annotations, "Notiz", y)
+        note.Elements("/Subtype") = New PdfName("/FreeText")
+        Dim form As New PdfDictionary(document)
+        form.Elements("/Fields") = fields
+        document.Internals.Catalog.Elements("/AcroForm") = form
+        document.Save(fileName)
+        Return fileName
+    End Function
+
+    Private Function Showing(document As PdfDocument, annotations As PdfArray, text As String, y As Integer) As PdfDictionary
+        Dim font As New PdfDictionary(document)
+        font.Elements("/Type") = New PdfName("/Font")
+        font.Elements("/Subtype") = New PdfName("/Type1")
+        font.Elements("/BaseFont") = New PdfName("/Helvetica")
+        Dim fonts As New PdfDictionary(document)
+        fonts.Elements("/Helv") = font
+        Dim resources As New PdfDictionary(document)
+        resources.Elements("/Font") = fonts
+        Dim appearance As New PdfDictionary(document)
+        document.Internals.AddObject(appearance)
+        appearance.Elements("/Subtype") = New PdfName("/Form")
+        appearance.Elements("/BBox") = New PdfRectangle(New XRect(0, 0, 300, 20))
+        appearance.Elements("/Resources") = resources
+        appearance.CreateStream(Encoding.ASCII.GetBytes("BT /Helv 12 Tf 2 5 Td (" & text & ") Tj ET"))
+        Dim normal As New PdfDictionary(document)
+        normal.Elements("/N") = appearance.Reference
+        Dim annotation As New PdfDictionary(document)
+        document.Internals.AddObject(annotation)
+        annotation.Elements("/Type") = New PdfName("/Annot")
+        annotation.Elements("/Rect") = New PdfRectangle(New XRect(50, y, 300, 20))
+        annotation.Elements("/AP") = normal
+        annotations.Elements.Add(annotation.Reference)
+        Return annotation
+    End Function
+
+    ''' <summary>The full names of the fields that are still fillable.</summary>
+    Function FieldNames(fileName As String) As List(Of String)
+        Dim names As New List(Of String)
+        Using document = PdfReader.Open(fileName, PdfDocumentOpenMode.Import)
+            Dim fields = document.Internals.Catalog.Elements.GetDictionary("/AcroForm")?.Elements.GetArray("/Fields")
+            If fields IsNot Nothing Then AddNames(fields, "", names)
+        End Using
+        Return names
+    End Function
+
+    Private Sub AddNames(fields As PdfArray, parent As String, names As List(Of String))
+        For index As Integer = 0 To fields.Elements.Count - 1
+            Dim field = fields.Elements.GetDictionary(index)
+            Dim name = parent & field.Elements.GetString("/T")
+            Dim kids = field.Elements.GetArray("/Kids")
+            If kids Is Nothing Then names.Add(name) Else AddNames(kids, name & ".", names)
+        Next
+    End Sub
+
+    ''' <summary>How many annotations the pages hold.</summary>
+    Function AnnotationCount(fileName As String) As Integer
+        Using document = PdfReader.Open(fileName, PdfDocumentOpenMode.Import)
+            Return document.Pages.Cast(Of PdfPage)().Sum(Function(p) If(p.Elements.GetArray("/Annots")?.Elements.Count, 0))
+        End Using
+    End Function
+
+    Function PageCount(fileName As String) As Integer
+        Using document = PdfReader.Open(fileName, PdfDocumentOpenMode.Import)
+            Return document.PageCount
+        End Using
+    End Function
+
+    ''' <summary>The text of the pages, as pdftotext reads it, pages parted by form feeds.</summary>
+    Function PdfText(fileName As String) As String
+        Using reader = Process.Start(New ProcessStartInfo("pdftotext", """" & fileName & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return reader.StandardOutput.ReadToEnd()
+        End Using
+    End Function
+
+    Private Function Start(program As String, arguments As String()) As Process
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program)
+        Dim line = String.Join(" ", {exe}.Concat(arguments).Select(Function(a) """" & a & """"))
+        Return Process.Start(New ProcessStartInfo("mono", line) With {.UseShellExecute = False})
+    End Function
+
+    ''' <summary>Runs a program of the test's folder under Mono and returns its exit code.</summary>
+    Function Run(program As String, ParamArray arguments As String()) As Integer
+        Using running = Start(program, arguments)
+            If Not running.WaitForExit(300000) Then
+                running.Kill()
+                Throw New TimeoutException(program & " did not exit.")
+            End If
+            Return running.ExitCode
+        End Using
+    End Function
+
+    ''' <summary>Runs a program that stays open until it has written the file, then ends it.</summary>
+    Sub RunUntilWritten(fileName As String, program As String, ParamArray arguments As String())
+        Using running = Start(program, arguments)
+            Dim waited = Stopwatch.StartNew()
+            While Not (File.Exists(fileName) AndAlso File.ReadAllText(fileName).TrimEnd().EndsWith("%%EOF"))
+                If running.HasExited OrElse waited.Elapsed.TotalSeconds > 120 Then Throw New TimeoutException(fileName & " was not written.")
+                Threading.Thread.Sleep(200)
+            End While
+            running.Kill()
+        End Using
+    End Sub
+
+    ''' <summary>Calls a control's protected On... method as the user's action would.</summary>
+    Sub Raise(control As Control, method As String, args As EventArgs)
+        control.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, {args.GetType()}, Nothing).Invoke(control, {args})
+    End Sub
+
+    ''' <summary>Does the action, closes each message box that it shows and returns their texts.</summary>
+    Function Messages(action As Action) As List(Of String)
+        Dim texts As New List(Of String)
+        Using closer As New Timer() With {.Interval = 300}
+            AddHandler closer.Tick, Sub()
+                                        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
+                                            texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
+                                            box.Close()
+                                        Next
+                                    End Sub
+            closer.Start()
+            action()
+        End Using
+        Return texts
+    End Function
+
+    Function Click(control As Control) As List(Of String)
+        Return Messages(Sub() Raise(control, "OnClick", EventArgs.Empty))
+    End Function
+
+    ''' <summary>
+    ''' Mono looks an address up as a program on PATH before it would hand it to xdg-open, and
+    ''' Debian's Mono 6.8 never gets to xdg-open (README). A recorder under the address's name,
+    ''' first on PATH, writes down that the address was handed on; returns the file it writes.
+    ''' </summary>
+    Function RecordOpened(address As String) As String
+        Dim folder = NewFolder()
+        Dim recorder = Path.Combine(folder, address.Replace("//", "/"))
+        Directory.CreateDirectory(Path.GetDirectoryName(recorder))
+        Dim record = Path.Combine(folder, "opened.txt")
+        File.WriteAllText(recorder, "#!/bin/sh" & vbLf & "echo ""$0"" > """ & record & """" & vbLf)
+        Process.Start("chmod", "+x """ & recorder & """").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", folder & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Return record
+    End Function
+
+    ''' <summary>Waits for the opener to record an address.</summary>
+    Function Opened(record As String) As String
+        Dim waited = Stopwatch.StartNew()
+        While Not File.Exists(record) AndAlso waited.Elapsed.TotalSeconds < 20
+            Threading.Thread.Sleep(100)
+        End While
+        Return If(File.Exists(record), File.ReadAllText(record), "")
+    End Function
+
+End Module
