@@ -86,6 +86,51 @@ Friend Module Samples
         Return annotation
     End Function
 
+    ''' <summary>Writes a PDF portfolio with the files embedded, behind a cover page.</summary>
+    Function PortfolioPdf(fileName As String, ParamArray files As (Name As String, Data As Byte())()) As String
+        Dim document As New PdfDocument()
+        document.AddPage()
+        Dim names As New PdfArray(document)
+        For Each embedded In files
+            Dim stream As New PdfDictionary(document)
+            document.Internals.AddObject(stream)
+            stream.Elements("/Type") = New PdfName("/EmbeddedFile")
+            stream.CreateStream(embedded.Data)
+            Dim streams As New PdfDictionary(document)
+            streams.Elements("/F") = stream.Reference
+            Dim fileSpec As New PdfDictionary(document)
+            fileSpec.Elements("/Type") = New PdfName("/Filespec")
+            fileSpec.Elements("/F") = New PdfString(embedded.Name)
+            fileSpec.Elements("/EF") = streams
+            names.Elements.Add(New PdfString(embedded.Name))
+            names.Elements.Add(fileSpec)
+        Next
+        Dim tree As New PdfDictionary(document)
+        tree.Elements("/Names") = names
+        Dim catalogNames As New PdfDictionary(document)
+        catalogNames.Elements("/EmbeddedFiles") = tree
+        document.Internals.Catalog.Elements("/Names") = catalogNames
+        document.Internals.Catalog.Elements("/Collection") = New PdfDictionary(document)
+        document.Save(fileName)
+        Return fileName
+    End Function
+
+    ''' <summary>Writes the text into a file of the given name and has LibreOffice convert it.</summary>
+    Function Converted(folder As String, name As String, content As String, format As String) As String
+        Dim source = Path.Combine(folder, name)
+        File.WriteAllText(source, content)
+        Dim profile = New Uri(Path.Combine(folder, "profile")).AbsoluteUri
+        Process.Start(New ProcessStartInfo("soffice", $"--headless --norestore ""-env:UserInstallation={profile}"" --convert-to {format} --outdir ""{folder}"" ""{source}""") With {.UseShellExecute = False}).WaitForExit()
+        Return Path.ChangeExtension(source, format)
+    End Function
+
+    ''' <summary>Runs pdfflatter_2 on the command line and returns the text of the PDF it wrote.</summary>
+    Function Converting(source As String) As String
+        Dim target = source & ".pdf"
+        Assert.Equal(0, Run("pdfflatter_2.exe", source, target))
+        Return PdfText(target)
+    End Function
+
     ''' <summary>The full names of the fields that are still fillable.</summary>
     Function FieldNames(fileName As String) As List(Of String)
         Dim names As New List(Of String)
