@@ -85,7 +85,7 @@ Public Class Form1
         Dim emailFilter = "*.eml;*.msg"
 
         ' Kombinierter Filter für alle unterstützten Formate
-        Dim allSupportedFilter = String.Join(";", {pdfFilter, wordFilter, excelFilter, powerpointFilter, textFilter, imageFilter, htmlFilter, emailFilter})
+        Dim allSupportedFilter = String.Join(";", {pdfFilter, wordFilter, excelFilter, powerpointFilter, textFilter, xmlFilter, imageFilter, htmlFilter, emailFilter})
 
         ' Baut den Filter für den OpenFileDialog
         Dim filterBuilder As New StringBuilder()

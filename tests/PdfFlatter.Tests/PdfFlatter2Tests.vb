@@ -1,4 +1,5 @@
 Imports System.Drawing.Imaging
+Imports System.Reflection
 Imports System.Text
 
 ''' <summary>pdfflatter_2: jobs 5 to 9 and the rules they rest on.</summary>
@@ -168,6 +169,19 @@ Public Class PdfFlatter2Tests
             window.Controls("txtUrsprung").Text = FormPdf(Path.Combine(folder, "formular.pdf"), "Name")
             window.Controls("txtZiel").Text = ""
             Assert.Equal({"Bitte wählen Sie eine Zieldatei."}, Click(window.Controls("Button1")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OpenDialogShowsEveryTypeUnderAllSupported()
+        Using window As New Global.pdfflatter_2.Form1()
+            Click(window.Controls("txtUrsprung"))
+
+            Dim dialog = DirectCast(window.GetType().GetProperty("OpenFileDialog1", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(window), OpenFileDialog)
+            Dim allSupported = dialog.Filter.Split("|"c)(1).Split(";"c)
+            For Each pattern In {"*.pdf", "*.docx", "*.csv", "*.pptx", "*.txt", "*.xml", "*.tif", "*.htm", "*.msg"}
+                Assert.Contains(pattern, allSupported)
+            Next
         End Using
     End Sub
 

@@ -204,13 +204,13 @@ Friend Module Samples
         control.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, {args.GetType()}, Nothing).Invoke(control, {args})
     End Sub
 
-    ''' <summary>Does the action, closes each message box that it shows and returns their texts.</summary>
+    ''' <summary>Does the action, closes each message box and file dialog that it shows and returns the messages.</summary>
     Function Messages(action As Action) As List(Of String)
         Dim texts As New List(Of String)
         Using closer As New Timer() With {.Interval = 300}
             AddHandler closer.Tick, Sub()
-                                        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm").ToList()
-                                            texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
+                                        For Each box In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm" OrElse f.GetType().Name = "DialogForm").ToList()
+                                            If box.GetType().Name = "MessageBoxForm" Then texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
                                             box.Close()
                                         Next
                                     End Sub
