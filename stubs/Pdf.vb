@@ -36,7 +36,6 @@ Namespace Syncfusion.Pdf
         Implements IDisposable
 
         Friend ReadOnly Document As New PdfSharp.Pdf.PdfDocument()
-        Private _compression As PdfCompressionLevel = PdfCompressionLevel.Normal
 
         Public Sub New()
             Pages = New PdfDocumentPageCollection(Me)
@@ -47,12 +46,8 @@ Namespace Syncfusion.Pdf
         ''' <summary>A memory hint only: PDFsharp holds the document in memory either way.</summary>
         Public Property EnableMemoryOptimization As Boolean
 
-        Public Property Compression As PdfCompressionLevel
-            Get
-                Return _compression
-            End Get
+        Public WriteOnly Property Compression As PdfCompressionLevel
             Set(value As PdfCompressionLevel)
-                _compression = value
                 Document.Options.CompressContentStreams = True
                 Document.Options.FlateEncodeMode = If(value = PdfCompressionLevel.BestSpeed, PdfSharp.Pdf.PdfFlateEncodeMode.BestSpeed, PdfSharp.Pdf.PdfFlateEncodeMode.Default)
             End Set

@@ -84,9 +84,7 @@ Public Class PdfFlatter2Tests
         Assert.Equal(0, Run("pdfflatter_2.exe", source, source & ".pdf"))
 
         Assert.Equal(1, PageCount(source & ".pdf"))
-        Using listing = Process.Start(New ProcessStartInfo("pdfimages", "-list """ & source & ".pdf""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Assert.Contains(" 60    30 ", listing.StandardOutput.ReadToEnd())
-        End Using
+        Assert.Contains(" 60    30 ", Output("pdfimages", "-list """ & source & ".pdf"""))
     End Sub
 
     <Fact>
@@ -122,6 +120,18 @@ Public Class PdfFlatter2Tests
         Dim text = Converting(source)
 
         Assert.Contains("Nicht unterstützter Dateityp für 'daten.xyz': .xyz", text)
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineReportsFailedBranchAndFailedRun()
+        Dim folder = NewFolder()
+        Dim word = Path.Combine(folder, "kaputt.docx")
+        File.WriteAllBytes(word, {&H50, &H4B, 3, 4, 0, 0})
+        Dim pdf = Path.Combine(folder, "kaputt.pdf")
+        File.WriteAllText(pdf, "kein PDF")
+
+        Assert.Contains("Fehler beim Konvertieren/Verarbeiten von Word 'kaputt.docx'", Converting(word))
+        Assert.Contains("VERARBEITUNGSFEHLER", Converting(pdf))
     End Sub
 
     <Fact>
@@ -214,12 +224,9 @@ Public Class PdfFlatter2Tests
 
     <Fact>
     Public Sub InfoLinkHandsOnMakersPage()
-        Dim record = RecordOpened("https://www.pdf-tools.example")
         Using window As New Global.pdfflatter_2.Form1()
-            Dim link = DirectCast(window.Controls("LinkLabel1"), LinkLabel)
-            Raise(link, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(link.Links(0)))
+            Assert.True(ClickInfoLink(window, "https://www.pdf-tools.example"))
         End Using
-        Assert.Contains("www.pdf-tools.example", Opened(record))
     End Sub
 
     <Fact>
@@ -233,9 +240,7 @@ Public Class PdfFlatter2Tests
         Assert.Equal(2, PageCount(source & ".pdf"))
         Assert.DoesNotContain("Ende", pages(0).Split(ControlChars.Lf).First(Function(l) l.StartsWith("Anfang")))
         Assert.Contains("Zeile 70", pages(1))
-        Using fonts = Process.Start(New ProcessStartInfo("pdffonts", """" & source & ".pdf""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Assert.Contains("Liberation Mono", fonts.StandardOutput.ReadToEnd())
-        End Using
+        Assert.Contains("Liberation Mono", Output("pdffonts", """" & source & ".pdf"""))
     End Sub
 
     <Fact>

@@ -83,12 +83,9 @@ Public Class PdfFlatterTests
 
     <Fact>
     Public Sub InfoLinkHandsOnMakersPage()
-        Dim record = RecordOpened("https://www.evdador.example")
         Using window As New Global.pdfflatter.Form1()
-            Dim link = DirectCast(window.Controls("LinkLabel1"), LinkLabel)
-            Raise(link, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(link.Links(0)))
+            Assert.True(ClickInfoLink(window, "https://www.evdador.example"))
         End Using
-        Assert.Contains("www.evdador.example", Opened(record))
     End Sub
 
     <Fact>

@@ -165,8 +165,13 @@ Friend Module Samples
 
     ''' <summary>The text of the pages, as pdftotext reads it, pages parted by form feeds.</summary>
     Function PdfText(fileName As String) As String
-        Using reader = Process.Start(New ProcessStartInfo("pdftotext", """" & fileName & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Return reader.StandardOutput.ReadToEnd()
+        Return Output("pdftotext", """" & fileName & """ -")
+    End Function
+
+    ''' <summary>What a program prints.</summary>
+    Function Output(program As String, arguments As String) As String
+        Using running = Process.Start(New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return running.StandardOutput.ReadToEnd()
         End Using
     End Function
 
@@ -225,28 +230,25 @@ Friend Module Samples
     End Function
 
     ''' <summary>
-    ''' Mono looks an address up as a program on PATH before it would hand it to xdg-open, and
-    ''' Debian's Mono 6.8 never gets to xdg-open (README). A recorder under the address's name,
-    ''' first on PATH, writes down that the address was handed on; returns the file it writes.
+    ''' Clicks the window's Info link. Mono looks an address up as a program on PATH before it
+    ''' would hand it to xdg-open, and Debian's Mono 6.8 never gets to xdg-open (README); so a
+    ''' recorder under the address's name, first on PATH, tells whether the address was handed on.
     ''' </summary>
-    Function RecordOpened(address As String) As String
+    Function ClickInfoLink(window As Form, address As String) As Boolean
         Dim folder = NewFolder()
         Dim recorder = Path.Combine(folder, address.Replace("//", "/"))
         Directory.CreateDirectory(Path.GetDirectoryName(recorder))
         Dim record = Path.Combine(folder, "opened.txt")
-        File.WriteAllText(recorder, "#!/bin/sh" & vbLf & "echo ""$0"" > """ & record & """" & vbLf)
+        File.WriteAllText(recorder, "#!/bin/sh" & vbLf & "touch """ & record & """" & vbLf)
         Process.Start("chmod", "+x """ & recorder & """").WaitForExit()
         Environment.SetEnvironmentVariable("PATH", folder & ":" & Environment.GetEnvironmentVariable("PATH"))
-        Return record
-    End Function
-
-    ''' <summary>Waits for the opener to record an address.</summary>
-    Function Opened(record As String) As String
+        Dim link = DirectCast(window.Controls("LinkLabel1"), LinkLabel)
+        Raise(link, "OnLinkClicked", New LinkLabelLinkClickedEventArgs(link.Links(0)))
         Dim waited = Stopwatch.StartNew()
         While Not File.Exists(record) AndAlso waited.Elapsed.TotalSeconds < 20
             Threading.Thread.Sleep(100)
         End While
-        Return If(File.Exists(record), File.ReadAllText(record), "")
+        Return File.Exists(record)
     End Function
 
 End Module
