@@ -62,13 +62,12 @@ Namespace Syncfusion
         Private Sub Run(program As String, arguments As String)
             Dim start As New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
             Using running = Process.Start(start)
-                Dim errors = running.StandardError.ReadToEndAsync()
-                running.StandardOutput.ReadToEnd()
+                running.StandardOutput.ReadToEndAsync()
+                running.StandardError.ReadToEndAsync()
                 If Not running.WaitForExit(180000) Then
                     running.Kill()
                     Throw New TimeoutException(program & " did not finish the conversion.")
                 End If
-                errors.Wait()
             End Using
         End Sub
 

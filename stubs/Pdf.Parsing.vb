@@ -113,9 +113,10 @@ Namespace Syncfusion.Pdf.Parsing
             Dim flattenedWidgets As New HashSet(Of PdfDictionary)
             If Form IsNot Nothing Then
                 For Each field In Form.Fields
-                    widgets.UnionWith(field.Widgets)
+                    Dim shown = field.Widgets()
+                    widgets.UnionWith(shown)
                     If field.Flatten Then
-                        flattenedWidgets.UnionWith(field.Widgets)
+                        flattenedWidgets.UnionWith(shown)
                         field.Remove()
                     End If
                 Next
