@@ -394,6 +394,10 @@ Public Class Form1
     End Sub
 
     Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
-        System.Diagnostics.Process.Start("https://www.evdador.example")
+        Try
+            System.Diagnostics.Process.Start("https://www.evdador.example")
+        Catch ex As System.ComponentModel.Win32Exception
+            System.Diagnostics.Process.Start("xdg-open", "https://www.evdador.example")
+        End Try
     End Sub
 End Class

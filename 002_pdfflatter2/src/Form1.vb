@@ -650,7 +650,11 @@ Public Class Form1
     End Function
 
     Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
-        System.Diagnostics.Process.Start("https://www.pdf-tools.example")
+        Try
+            System.Diagnostics.Process.Start("https://www.pdf-tools.example")
+        Catch ex As System.ComponentModel.Win32Exception
+            System.Diagnostics.Process.Start("xdg-open", "https://www.pdf-tools.example")
+        End Try
     End Sub
 
     ''' <summary>

@@ -225,7 +225,7 @@ Public Class PdfFlatter2Tests
     <Fact>
     Public Sub InfoLinkHandsOnMakersPage()
         Using window As New Global.pdfflatter_2.Form1()
-            Assert.True(ClickInfoLink(window, "https://www.pdf-tools.example"))
+            Assert.Equal("https://www.pdf-tools.example", ClickInfoLink(window))
         End Using
     End Sub
 

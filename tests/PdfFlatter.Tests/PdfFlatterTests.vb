@@ -84,7 +84,7 @@ Public Class PdfFlatterTests
     <Fact>
     Public Sub InfoLinkHandsOnMakersPage()
         Using window As New Global.pdfflatter.Form1()
-            Assert.True(ClickInfoLink(window, "https://www.evdador.example"))
+            Assert.Equal("https://www.evdador.example", ClickInfoLink(window))
         End Using
     End Sub
 

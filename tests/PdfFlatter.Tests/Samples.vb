@@ -230,16 +230,14 @@ Friend Module Samples
     End Function
 
     ''' <summary>
-    ''' Clicks the window's Info link. Mono looks an address up as a program on PATH before it
-    ''' would hand it to xdg-open, and Debian's Mono 6.8 never gets to xdg-open (README); so a
-    ''' recorder under the address's name, first on PATH, tells whether the address was handed on.
+    ''' Clicks the window's Info link, with a recording xdg-open first on PATH, and returns the
+    ''' address that the recorder received.
     ''' </summary>
-    Function ClickInfoLink(window As Form, address As String) As Boolean
+    Function ClickInfoLink(window As Form) As String
         Dim folder = NewFolder()
-        Dim recorder = Path.Combine(folder, address.Replace("//", "/"))
-        Directory.CreateDirectory(Path.GetDirectoryName(recorder))
+        Dim recorder = Path.Combine(folder, "xdg-open")
         Dim record = Path.Combine(folder, "opened.txt")
-        File.WriteAllText(recorder, "#!/bin/sh" & vbLf & "touch """ & record & """" & vbLf)
+        File.WriteAllText(recorder, "#!/bin/sh" & vbLf & "printf '%s' ""$1"" > """ & record & ".part"" && mv """ & record & ".part"" """ & record & """" & vbLf)
         Process.Start("chmod", "+x """ & recorder & """").WaitForExit()
         Environment.SetEnvironmentVariable("PATH", folder & ":" & Environment.GetEnvironmentVariable("PATH"))
         Dim link = DirectCast(window.Controls("LinkLabel1"), LinkLabel)
@@ -248,7 +246,7 @@ Friend Module Samples
         While Not File.Exists(record) AndAlso waited.Elapsed.TotalSeconds < 20
             Threading.Thread.Sleep(100)
         End While
-        Return File.Exists(record)
+        Return If(File.Exists(record), File.ReadAllText(record), Nothing)
     End Function
 
 End Module
