@@ -47,10 +47,9 @@ Public Class Form1
             Exit Sub
         End Try
 
-        Dim scanner As New PdfDocumentAnalyzer(quelle)
-        scanner.AnalyzeSyntax()
-
         Try
+            Dim scanner As New PdfDocumentAnalyzer(quelle)
+            scanner.AnalyzeSyntax()
 
             'pdf laden
             Dim output As Byte()
@@ -152,13 +151,15 @@ Public Class Form1
 
             Try
                 ' FileMode.Create overwrites an existing target file.
-                Dim newfile As New FileStream(ziel, FileMode.Create, FileAccess.ReadWrite)
-                TargetPdfDocument1.Save(newfile)
-                newfile.Close()
+                Using newfile As New FileStream(ziel, FileMode.Create, FileAccess.ReadWrite)
+                    TargetPdfDocument1.Save(newfile)
+                End Using
                 write &= vbCrLf & "erfolgreich in JP zurückgeschrieben" & vbCrLf
             Catch ex As Exception
-                ' A save failure is only appended to write; no error PDF is produced for it.
+                ' A save failure is appended to write and handed on, so the outer Catch writes the
+                ' error report.
                 write &= vbCrLf & "Fehler beim  JP zurückgeschreiben" & vbCrLf & ex.Message & vbCrLf
+                Throw
             End Try
 
             loadedDocument.Close(True)
@@ -184,6 +185,7 @@ Public Class Form1
             doc1.Save(ziel)
             doc1.Close(True)
 
+            Application.Exit()
             Exit Sub
         End Try
 
@@ -210,7 +212,7 @@ Public Class Form1
     End Sub
 
     Private Sub TextBox2_TextChanged(sender As Object, e As EventArgs) Handles TextBox2.TextChanged
-
+        ziel = TextBox2.Text
     End Sub
 
     ''' <summary>
@@ -339,9 +341,9 @@ Public Class Form1
             TargetPdfDocument1.ImportPageRange(loadedDocument, startPage1, endPage1)
 
             Try
-                Dim newfile As New FileStream(ziel, FileMode.Create, FileAccess.ReadWrite)
-                TargetPdfDocument1.Save(newfile)
-                newfile.Close()
+                Using newfile As New FileStream(ziel, FileMode.Create, FileAccess.ReadWrite)
+                    TargetPdfDocument1.Save(newfile)
+                End Using
                 write &= vbCrLf & "erfolgreich in JP zurückgeschrieben" & vbCrLf
             Catch ex As Exception
                 write &= vbCrLf & "Fehler beim  JP zurückgeschreiben" & vbCrLf & ex.Message & vbCrLf

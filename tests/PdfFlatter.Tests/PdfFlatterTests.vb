@@ -23,7 +23,7 @@ Public Class PdfFlatterTests
         File.WriteAllText(source, "kein PDF")
         Dim target = Path.Combine(folder, "bericht.pdf")
 
-        RunUntilWritten(target, "pdfflatter.exe", source, target)
+        Assert.Equal(0, Run("pdfflatter.exe", source, target))
 
         Dim text = PdfText(target)
         Assert.Contains("Eingabedatei: " & source, text)
@@ -37,7 +37,6 @@ Public Class PdfFlatterTests
         Dim target = Path.Combine(folder, "flach.pdf")
         Using window As New Global.pdfflatter.Form1()
             window.ursprung = source
-            window.ziel = target
             window.Controls("TextBox2").Text = target
 
             Assert.Equal({"Die Datei " & source & " wurde erfolgreich geflatted."}, Click(window.Controls("Button1")))

@@ -192,18 +192,6 @@ Friend Module Samples
         End Using
     End Function
 
-    ''' <summary>Runs a program that stays open until it has written the file, then ends it.</summary>
-    Sub RunUntilWritten(fileName As String, program As String, ParamArray arguments As String())
-        Using running = Start(program, arguments)
-            Dim waited = Stopwatch.StartNew()
-            While Not (File.Exists(fileName) AndAlso File.ReadAllText(fileName).TrimEnd().EndsWith("%%EOF"))
-                If running.HasExited OrElse waited.Elapsed.TotalSeconds > 120 Then Throw New TimeoutException(fileName & " was not written.")
-                Threading.Thread.Sleep(200)
-            End While
-            running.Kill()
-        End Using
-    End Sub
-
     ''' <summary>Calls a control's protected On... method as the user's action would.</summary>
     Sub Raise(control As Control, method As String, args As EventArgs)
         control.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, {args.GetType()}, Nothing).Invoke(control, {args})
