@@ -175,15 +175,11 @@ Friend Module Samples
         End Using
     End Function
 
-    Private Function Start(program As String, arguments As String()) As Process
-        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program)
-        Dim line = String.Join(" ", {exe}.Concat(arguments).Select(Function(a) """" & a & """"))
-        Return Process.Start(New ProcessStartInfo("mono", line) With {.UseShellExecute = False})
-    End Function
-
     ''' <summary>Runs a program of the test's folder under Mono and returns its exit code.</summary>
     Function Run(program As String, ParamArray arguments As String()) As Integer
-        Using running = Start(program, arguments)
+        Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program)
+        Dim line = String.Join(" ", {exe}.Concat(arguments).Select(Function(a) """" & a & """"))
+        Using running = Process.Start(New ProcessStartInfo("mono", line) With {.UseShellExecute = False})
             If Not running.WaitForExit(300000) Then
                 running.Kill()
                 Throw New TimeoutException(program & " did not exit.")
