@@ -152,9 +152,9 @@ Public Class Form1
         ' === Logger ===
         Dim logtext As String = vbCrLf & Now.ToString() & vbCrLf
         Dim foundFields As String = ""
-        ' fl is True only for a portfolio. Found field names are logged only when fl is False,
+        ' Found field names are logged only when isPortfolio is False,
         ' fields were found and success is True.
-        Dim fl As Boolean = False
+        Dim isPortfolio As Boolean = False
         Dim success As Boolean = False
         Dim targetDocument As PdfDocument = Nothing
 
@@ -206,7 +206,7 @@ Public Class Form1
                         ' A portfolio is rebuilt from its embedded files only, and its own pages
                         ' are not imported.
                         If loadedDocument.IsPortfolio Then
-                            fl = True
+                            isPortfolio = True
                             logtext &= "Dokument ist ein PDF-Portfolio. Extrahiere und konvertiere eingebettete Inhalte." & vbCrLf
                             targetDocument = New PdfDocument()
                             ' Using on an existing variable disposes the document at End Using but
@@ -225,10 +225,9 @@ Public Class Form1
                                     For Each attachment As PdfAttachment In loadedDocument.Attachments
                                         currentAttachmentIndex += 1
                                         Dim filenameOriginal As String = attachment.FileName
-                                        ' filenameForTempFile holds the lowercased extension, or
-                                        ' is empty when the name has no dot, which ends in the
+                                        ' Empty when the name has no dot, which ends in the
                                         ' unsupported branch.
-                                        Dim filenameForTempFile As String = If(filenameOriginal.Contains("."), Path.GetExtension(filenameOriginal).ToLower(), "")
+                                        Dim attachmentExtension As String = If(filenameOriginal.Contains("."), Path.GetExtension(filenameOriginal).ToLower(), "")
                                         ' Detailliertes Logging für jeden Anhang
                                         Dim attachmentLogPrefix = $"[{currentAttachmentIndex}/{attachmentsCount}] {filenameOriginal}: "
                                         logtext &= attachmentLogPrefix & "Verarbeitung gestartet." & vbCrLf
@@ -238,7 +237,7 @@ Public Class Form1
                                             Using stream As New MemoryStream(data)
                                                 ' True adds a separator page naming the attachment
                                                 ' before its content.
-                                                ProcessAttachment(targetDocument, stream, filenameOriginal, filenameForTempFile, logtext, attachmentLogPrefix, True)
+                                                ProcessAttachment(targetDocument, stream, filenameOriginal, attachmentExtension, logtext, attachmentLogPrefix, True)
                                                 ' ProcessAttachment handles its own errors, so this
                                                 ' counts calls that returned, including ones that
                                                 ' only added an error page.
@@ -287,7 +286,7 @@ Public Class Form1
                                 End If
                             End Using
                         Else
-                            fl = False
+                            isPortfolio = False
                             logtext &= "Dokument ist ein normales PDF. Starte Flattening-Verarbeitung." & vbCrLf
                             targetDocument = New PdfDocument()
                             Using targetDocument
@@ -302,13 +301,13 @@ Public Class Form1
                                     Dim FieldCollection As PdfLoadedFormFieldCollection = pdfsourceForm.Fields
                                     If FieldCollection.Count > 0 Then
                                         logtext &= vbCrLf & $"===> {FieldCollection.Count} Formfelder erkannt." & vbCrLf
-                                        For Each m_field As PdfLoadedField In FieldCollection
-                                            foundFields &= m_field.Name & vbCrLf
+                                        For Each field As PdfLoadedField In FieldCollection
+                                            foundFields &= field.Name & vbCrLf
                                             ' Fields whose names start with one of these three
                                             ' prefixes are not marked and keep the flatten state
                                             ' they were loaded with.
-                                            If Not m_field.Name.StartsWith("Form.FormPublish") AndAlso Not m_field.Name.StartsWith("Form.FormProcess") AndAlso Not m_field.Name.StartsWith("Form.FormGenerate") Then
-                                                m_field.Flatten = True
+                                            If Not field.Name.StartsWith("Form.FormPublish") AndAlso Not field.Name.StartsWith("Form.FormProcess") AndAlso Not field.Name.StartsWith("Form.FormGenerate") Then
+                                                field.Flatten = True
                                             End If
                                         Next
                                         logtext &= vbCrLf & "Selektives Flatten der Formularfelder markiert." & vbCrLf
@@ -363,7 +362,7 @@ Public Class Form1
                 End Using
             Else
                 logtext &= $"Eingabedatei ist '{inputFileExtension}'. Versuche direkte Konvertierung nach PDF." & vbCrLf
-                fl = False
+                isPortfolio = False
                 Using targetDoc As New PdfDocument()
                     targetDoc.Compression = PdfCompressionLevel.BestSpeed
                     targetDoc.EnableMemoryOptimization = True
@@ -435,7 +434,7 @@ Public Class Form1
                     ' The log is appended to log.txt next to the executable, not next to the
                     ' input. Write errors are ignored so logging cannot fail a run.
                     Dim logFile As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "log.txt")
-                    If Not fl AndAlso foundFields.Length > 0 Then
+                    If Not isPortfolio AndAlso foundFields.Length > 0 Then
                         If success Then
                             logtext &= vbCrLf & "Gefundene Felder:" & vbCrLf & foundFields
                         End If
