@@ -543,12 +543,11 @@ Public Class Form1
         Try
             Dim font As PdfFont = New PdfStandardFont(PdfFontFamily.Courier, 10)
             Dim brush As PdfBrush = New PdfSolidBrush(Color.Black)
-            Dim leftMargin As Single = 40
+            Dim margin As Single = 40
             ' Line pitch is 1.2 times the font height, e.g. 12 points for a height of 10.
-            ' leftMargin also serves as the top, right and bottom margin.
             Dim lineY As Single = font.Height * 1.2F
             Dim graphics As PdfGraphics = Nothing
-            Dim yPos As Single = leftMargin
+            Dim yPos As Single = margin
             Dim pageHeight As Single = 0
 
             ' Normalisiere Zeilenumbrüche im textContent, um bekanntes korrektes Verhalten zu gewährleisten
@@ -564,7 +563,7 @@ Public Class Form1
                 lineIndex += 1
 
                 ' Wörter zu Zeilen zusammensetzen, die in die Seitenbreite passen
-                Dim lineX As Single = leftMargin
+                Dim lineX As Single = margin
                 ' An empty source line splits into one empty word, so nothing is drawn but yPos
                 ' still advances. Blank lines therefore keep their space.
                 Dim words As String() = lineText.Split(New Char() {" "c})
@@ -574,25 +573,25 @@ Public Class Form1
                     Dim wordWithPrecedingSpace As String = If(currentLineBuilder.Length > 0, " " & word, word)
                     Dim wordWidth As Single = font.MeasureString(wordWithPrecedingSpace).Width
 
-                    ' The right edge is pageWidth - leftMargin. With a client width of 515, text
+                    ' The right edge is pageWidth - margin. With a client width of 515, text
                     ' must end by 475, which gives 435 points per line. A word that overflows
                     ' starts the next line, and a single word wider than that is still drawn on
                     ' one line without being split.
-                    If lineX + wordWidth > pageWidth - leftMargin Then
-                        graphics.DrawString(currentLineBuilder.ToString(), font, brush, New PointF(leftMargin, yPos))
+                    If lineX + wordWidth > pageWidth - margin Then
+                        graphics.DrawString(currentLineBuilder.ToString(), font, brush, New PointF(margin, yPos))
                         yPos += lineY
                         ' This break has no last-line guard because the overflowing word still has
                         ' to be drawn.
-                        If yPos + lineY > pageHeight - leftMargin Then
+                        If yPos + lineY > pageHeight - margin Then
                             currentPage = targetDocument.Pages.Add()
                             graphics = currentPage.Graphics
                             pageHeight = currentPage.GetClientSize().Height
-                            yPos = leftMargin
+                            yPos = margin
                         End If
 
                         currentLineBuilder.Clear()
                         currentLineBuilder.Append(word)
-                        lineX = leftMargin + font.MeasureString(word).Width
+                        lineX = margin + font.MeasureString(word).Width
                     Else
                         If currentLineBuilder.Length > 0 Then
                             currentLineBuilder.Append(" ")
@@ -604,18 +603,18 @@ Public Class Form1
 
                 ' Restlichen Text der aktuellen Zeile zeichnen
                 If currentLineBuilder.Length > 0 Then
-                    graphics.DrawString(currentLineBuilder.ToString(), font, brush, New PointF(leftMargin, yPos))
+                    graphics.DrawString(currentLineBuilder.ToString(), font, brush, New PointF(margin, yPos))
                 End If
 
                 yPos += lineY
 
                 ' The lines.Length - 1 check stops the last source line from adding an empty
                 ' trailing page.
-                If yPos + lineY > pageHeight - leftMargin AndAlso lineIndex < lines.Length - 1 Then
+                If yPos + lineY > pageHeight - margin AndAlso lineIndex < lines.Length - 1 Then
                     currentPage = targetDocument.Pages.Add()
                     graphics = currentPage.Graphics
                     pageHeight = currentPage.GetClientSize().Height
-                    yPos = leftMargin
+                    yPos = margin
                 End If
             Next
         Catch ex As Exception
@@ -994,28 +993,27 @@ Public Class Form1
                             Dim listFont As New PdfStandardFont(PdfFontFamily.Helvetica, 9)
                             Dim summaryBrush As PdfBrush = PdfBrushes.Black
 
-                            ' The 30-point value is the left, top and bottom margin. List items
-                            ' are indented a further 15 points and spaced at 1.2 times the list
-                            ' font height.
-                            Dim currentY As Single = 30.0F
-                            Dim currentX As Single = 30.0F
+                            ' List items are indented a further 15 points and spaced at 1.2 times
+                            ' the list font height.
+                            Dim margin As Single = 30.0F
+                            Dim currentY As Single = margin
                             Dim pageHeight As Single = summaryPage.GetClientSize().Height
 
-                            summaryGraphics.DrawString($"Anhänge der E-Mail: {filename}", summaryFont, summaryBrush, New PointF(currentX, currentY))
+                            summaryGraphics.DrawString($"Anhänge der E-Mail: {filename}", summaryFont, summaryBrush, New PointF(margin, currentY))
                             currentY += summaryFont.Height * 2
 
                             For k As Integer = 1 To extractedFiles.Length - 1
                                 Dim extractedAttachmentFileName = Path.GetFileName(extractedFiles(k))
                                 ' Check for page break - allow a bit more space for lists
-                                If currentY + listFont.Height > pageHeight - currentX Then ' currentX used as bottom margin
+                                If currentY + listFont.Height > pageHeight - margin Then
                                     Dim newPageForList = targetDocument.Pages.Add()
                                     summaryGraphics = newPageForList.Graphics
                                     pageHeight = newPageForList.GetClientSize().Height
-                                    currentY = currentX ' Reset Y to top margin (using currentX as placeholder for margin)
-                                    summaryGraphics.DrawString($"(Fortsetzung Anhänge zu E-Mail: {filename})", listFont, summaryBrush, New PointF(currentX, currentY))
+                                    currentY = margin
+                                    summaryGraphics.DrawString($"(Fortsetzung Anhänge zu E-Mail: {filename})", listFont, summaryBrush, New PointF(margin, currentY))
                                     currentY += listFont.Height * 1.5F
                                 End If
-                                summaryGraphics.DrawString("- " & extractedAttachmentFileName, listFont, summaryBrush, New PointF(currentX + 15, currentY))
+                                summaryGraphics.DrawString("- " & extractedAttachmentFileName, listFont, summaryBrush, New PointF(margin + 15, currentY))
                                 currentY += listFont.Height * 1.2F
                             Next
                             logtext &= logPrefix & "Übersichtsseite für E-Mail-Anhänge erstellt." & vbCrLf
@@ -1091,28 +1089,28 @@ Public Class Form1
     ''' </summary>
     Private Sub DrawHeaderLine(ByRef currentPage As PdfPage, ByRef graphics As PdfGraphics, ByRef currentY As Single, ByVal text As String, ByVal font As PdfFont, ByVal brush As PdfBrush, ByVal targetDocument As PdfDocument, ByVal logtext As String, ByVal attachmentLogPrefix As String)
         Try
-            Dim leftMargin As Single = 40
+            Dim margin As Single = 40
             Dim pageHeight As Single = 0
 
             If currentPage Is Nothing Then
                 currentPage = targetDocument.Pages.Add()
                 graphics = currentPage.Graphics
                 pageHeight = currentPage.GetClientSize().Height
-                currentY = leftMargin
+                currentY = margin
             Else
                 pageHeight = currentPage.GetClientSize().Height
             End If
 
-            If currentY + font.Height > pageHeight - leftMargin Then
+            If currentY + font.Height > pageHeight - margin Then
                 currentPage = targetDocument.Pages.Add()
                 graphics = currentPage.Graphics
                 pageHeight = currentPage.GetClientSize().Height
-                currentY = leftMargin
-                graphics.DrawString("(Header Fortsetzung)", font, brush, New PointF(leftMargin, currentY))
+                currentY = margin
+                graphics.DrawString("(Header Fortsetzung)", font, brush, New PointF(margin, currentY))
                 currentY += font.Height + 2
             End If
 
-            graphics.DrawString(text, font, brush, New PointF(leftMargin, currentY))
+            graphics.DrawString(text, font, brush, New PointF(margin, currentY))
             currentY += font.Height + 2
         Catch ex As Exception
             logtext &= attachmentLogPrefix & "Fehler beim Zeichnen der Header-Zeile '" & text & "': " & ex.Message & vbCrLf
