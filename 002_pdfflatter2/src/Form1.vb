@@ -233,8 +233,7 @@ Public Class Form1
                                         logtext &= attachmentLogPrefix & "Verarbeitung gestartet." & vbCrLf
 
                                         Try
-                                            Dim data = attachment.Data
-                                            Using stream As New MemoryStream(data)
+                                            Using stream As New MemoryStream(attachment.Data)
                                                 ' True adds a separator page naming the attachment
                                                 ' before its content.
                                                 ProcessAttachment(targetDocument, stream, filenameOriginal, attachmentExtension, logtext, attachmentLogPrefix, True)
@@ -372,8 +371,7 @@ Public Class Form1
                     Dim directConversionLogPrefix = $"[Direktkonvertierung] {inputFilename}: "
                     ' The whole file is read into memory so that a single file and a portfolio
                     ' attachment reach ProcessAttachment the same way.
-                    Dim initialFileData = File.ReadAllBytes(inputFilePath) ' Read the original file
-                    Using fileDataStream As New MemoryStream(initialFileData)
+                    Using fileDataStream As New MemoryStream(File.ReadAllBytes(inputFilePath))
                         ' False skips the separator page, so the output starts with the converted
                         ' content. An unsupported extension still produces one error page, so a
                         ' PDF is saved and success is set.
@@ -827,8 +825,7 @@ Public Class Form1
                         Using image As System.Drawing.Image = System.Drawing.Image.FromStream(attachmentDataStream)
                             Dim page As PdfPage = targetDocument.Pages.Add()
                             Dim graphics As PdfGraphics = page.Graphics
-                            Dim pageBounds As New RectangleF(0, 0, page.GetClientSize().Width, page.GetClientSize().Height)
-                            Dim scaledRect = ScaleImageToFit(New SizeF(image.Width, image.Height), pageBounds.Size)
+                            Dim scaledRect = ScaleImageToFit(New SizeF(image.Width, image.Height), page.GetClientSize())
                             graphics.DrawImage(PdfImage.FromImage(image), scaledRect)
                             logtext &= logPrefix & $"Bild ({image.Width}x{image.Height}) nach PDF importiert (skaliert)." & vbCrLf
                         End Using
