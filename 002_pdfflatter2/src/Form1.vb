@@ -15,7 +15,7 @@ Imports System.Text
 Imports System.Windows.Forms
 Imports Syncfusion.HtmlConverter
 Imports Syncfusion.Licensing
-Imports MsgReader ' Hinzugefügter Namespace für E-Mail-Verarbeitung (msgreader-Paket)
+Imports MsgReader
 
 Public Class Form1
 
@@ -367,7 +367,6 @@ Public Class Form1
                     targetDoc.EnableMemoryOptimization = True
                     targetDoc.FileStructure.Version = PdfVersion.Version1_7
 
-                    ' Passe den logPrefix an, um spezifisch für die direkte Konvertierung zu sein
                     Dim directConversionLogPrefix = $"[Direktkonvertierung] {inputFilename}: "
                     ' The whole file is read into memory so that a single file and a portfolio
                     ' attachment reach ProcessAttachment the same way.
@@ -766,7 +765,6 @@ Public Class Form1
                             tempInputStream.Position = 0
                             tempPresentation = Syncfusion.Presentation.Presentation.Open(tempInputStream)
                         End Using
-                        ' Korrekte Verwendung des statischen PresentationToPdfConverter
                         Using pdfFromPptDoc As PdfDocument = Syncfusion.PresentationToPdfConverter.PresentationToPdfConverter.Convert(tempPresentation)
                             Using pdfOutputStream As New MemoryStream()
                                 pdfFromPptDoc.Save(pdfOutputStream)
@@ -834,7 +832,7 @@ Public Class Form1
                         AddErrorPageToDocument(targetDocument, $"Fehler bei Bild '{filename}':{vbCrLf}{ex.Message}")
                     End Try
                 Case ".html", ".htm"
-                    Dim tempHtmlFilePath As String = Nothing ' Define tempHtmlFilePath here to ensure it is accessible in Finally block
+                    Dim tempHtmlFilePath As String = Nothing
                     Try
                         attachmentDataStream.Position = 0
                         Dim tempFolder As String = Path.GetTempPath()
@@ -849,7 +847,7 @@ Public Class Form1
                         logtext &= logPrefix & $"HTML Inhalt temporär gespeichert unter: {tempHtmlFilePath}" & vbCrLf
 
                         Dim htmlToPdfConverter As New HtmlToPdfConverter()
-                        Dim blinkSettings As New Syncfusion.HtmlConverter.BlinkConverterSettings() ' Explicitly use fully qualified name
+                        Dim blinkSettings As New Syncfusion.HtmlConverter.BlinkConverterSettings()
                         ' Expliziter Pfad zur Chromium-Abhängigkeit
                         Dim blinkBinariesDirectory As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "runtimes", "win-x64", "native")
 
@@ -945,7 +943,7 @@ Public Class Form1
                         If File.Exists(htmlBodyPath) Then
                             Try
                                 Dim emlHtmlToPdfConverter As New HtmlToPdfConverter()
-                                Dim emlBlinkSettings As New Syncfusion.HtmlConverter.BlinkConverterSettings() ' Explizit vollständig qualifizierter Name
+                                Dim emlBlinkSettings As New Syncfusion.HtmlConverter.BlinkConverterSettings()
                                 ' Configure BlinkPath for the E-mail's HTML body as well
                                 Dim blinkBinariesDirectoryForEml As String = Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), "runtimes", "win-x64", "native")
                                 If Directory.Exists(blinkBinariesDirectoryForEml) Then
